@@ -185,7 +185,7 @@ Namespace Classes.Data
 					End If
 
 					If m_Db IsNot Nothing Then
-						PWDebug.ShowData(0, "Close Database: " & m_Db.FileName)
+						PWDebug.ShowData(0, "Close Database: " & m_Filename)
 						m_Db.Close()
 						m_Db.Dispose()
 
@@ -310,7 +310,36 @@ Namespace Classes.Data
 			m_PWTable.UpdateRow(m_PWRow)
 		End Sub
 
+		''' <summary>
+		''' Removes a root node and the nodes beneath it
+		''' </summary>
+		''' <param name="id">NODEID of the root node</param>
+		''' <remarks></remarks>
 		Public Sub RemoveRootNode(ByVal id As String)
+
+			SyncLock m_DataRows
+				Dim row As DataRow = m_DataTable.FindFirstRow("NODEID, PARENTNODEID", id, "PACTWARE")
+				If row IsNot Nothing Then
+					DeleteRow(row)
+					m_DataTable.FetchDelete()
+				End If
+			End SyncLock
+		End Sub
+
+		''' <summary>
+		''' Marks the row and the rows beneath it deleted and drops them from the row cache
+		''' </summary>
+		''' <param name="row">Datarow</param>
+		''' <remarks></remarks>
+		Private Sub DeleteRow(ByVal row As DataRow)
+
+			Dim id As String = CStr(row("NODEID"))
+
+			m_DataRows.Remove(id & "_" & CStr(row("PARENTNODEID")))
+			m_DataTable.DeleteRow(row)
+			For Each rowview In m_DataTable.FindRows("PARENTNODEID", id)
+				DeleteRow(rowview.Row)
+			Next
 		End Sub
 
 		''' <summary>
