@@ -12,9 +12,6 @@ Namespace Enumerations
 
 	Public Enum PACTwareEnumMessageReturn
 		MessageReturnOk
-		MessageReturnCancel
-		MessageReturnYes
-		MessageReturnNo
 	End Enum
 
 End Namespace
