@@ -86,6 +86,13 @@ Public Class clsPWDBTests
 		Assert.Equal("Child", roots("Object0").Items.Single.Name)
 		Assert.Equal("beneath", roots("Object0").GetItem("Child").Value)
 		pwdb.Close()
+
+		' Icon data may hold drawing types only
+		Dim stream As New IO.MemoryStream
+		Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+		formatter.Serialize(stream, New List(Of String) From {"LIT-101"})
+		ExecuteSql("UPDATE DATANODE SET DATA = @value WHERE NODEID = 'Object6'", Convert.ToBase64String(stream.ToArray)).Dispose()
+		Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() NewPWDB().Open(m_Filename, False))
 	End Sub
 
 	<Fact>
@@ -94,15 +101,17 @@ Public Class clsPWDBTests
 
 		pwdb.Open(m_Filename, True)
 		pwdb.GetOrAddPersistentObject("Child", "Parent", PACTwareEnumObjectTyp.DocumentObject, "", 1)
-		AddRoot(pwdb, "Parent", Nothing, 3)
+		AddRoot(pwdb, "Grandparent", Nothing, 4)
+		pwdb.GetOrAddPersistentObject("Parent", "Grandparent", PACTwareEnumObjectTyp.DocumentObject, "", 3)
 		AddRoot(pwdb, "Other", Nothing, 2)
 		pwdb.Save()
 		pwdb.Close()
-		Assert.Equal({"Child", "Other", "Parent"}, LoadNodeNames())
+		Assert.Equal({"Child", "Other", "Parent", "Grandparent"}, LoadNodeNames())
 
-		' A file of an older version is read in the order its rows were written, parents first
+		' A file of an older version is read in the order its rows were written, parents first,
+		' also where the grandparent was written between the child and the parent
 		ExecuteSql("UPDATE PACTWARE SET DATABASEVERSION = @value", 50).Dispose()
-		Assert.Equal({"Parent", "Child", "Other"}, LoadNodeNames())
+		Assert.Equal({"Grandparent", "Parent", "Child", "Other"}, LoadNodeNames())
 	End Sub
 
 	<Fact>

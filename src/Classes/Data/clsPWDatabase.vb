@@ -151,6 +151,8 @@ Namespace Classes.Data
 
 				Catch ex As SQLiteException
 					exception = New PACTwareExceptionUserMessage(GetMessage(701, ex.Message))
+				Catch ex As Exception
+					exception = ex
 				End Try
 			End If
 
@@ -215,12 +217,13 @@ Namespace Classes.Data
 		''' <param name="sortedrows"></param>
 		''' <param name="rows"></param>
 		''' <param name="index"></param>
+		''' <param name="depth">Ancestors searched so far</param>
 		''' <remarks></remarks>
-		Private Sub AddSortedRow(ByVal sortedrows As Dictionary(Of String, DataRow), ByVal rows As DataRowView(), ByVal index As Int32)
-			' Recursion only looks at indexes above the current one, so each nested call goes
-			' strictly forward and always ends. A parent placed earlier in rows is already in
-			' sortedrows. A parent outside rows, or "PACTWARE", is not searched for. A second row
-			' with an id already present is skipped.
+		Private Sub AddSortedRow(ByVal sortedrows As Dictionary(Of String, DataRow), ByVal rows As DataRowView(), ByVal index As Int32, Optional ByVal depth As Int32 = 0)
+			' The parent is searched in all rows, as an ancestor may come before its child. No chain
+			' of ancestors is longer than rows, so the depth ends the recursion on a cycle, where the
+			' row may already have been added beneath. A parent outside rows, or "PACTWARE", is not
+			' searched for. A second row with an id already present is skipped.
 			Dim row As DataRow = rows(index).Row
 			Dim id As String = CStr(row("NODEID"))
 			Dim parentid As String
@@ -228,16 +231,16 @@ Namespace Classes.Data
 			If sortedrows.ContainsKey(id) = False Then
 
 				parentid = CStr(row("PARENTNODEID"))
-				If String.IsNullOrEmpty(parentid) = False AndAlso parentid <> "PACTWARE" AndAlso sortedrows.ContainsKey(parentid) = False Then
+				If String.IsNullOrEmpty(parentid) = False AndAlso parentid <> "PACTWARE" AndAlso sortedrows.ContainsKey(parentid) = False AndAlso depth < rows.Length Then
 					' First insert parent node before inserting current node
-					For i As Int32 = index + 1 To rows.Length - 1
+					For i As Int32 = 0 To rows.Length - 1
 						If CStr(rows(i).Row("NODEID")) = parentid Then
-							AddSortedRow(sortedrows, rows, i)
+							AddSortedRow(sortedrows, rows, i, depth + 1)
 							Exit For
 						End If
 					Next
 				End If
-				sortedrows.Add(id, row)
+				sortedrows(id) = row
 			End If
 		End Sub
 

@@ -248,12 +248,14 @@ Namespace Classes.Data
                         Dim BinFormatter As System.Runtime.Serialization.Formatters.Binary.BinaryFormatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                         Dim myStream As System.IO.MemoryStream = New System.IO.MemoryStream(Convert.FromBase64String(text))
 
+                        BinFormatter.Binder = New clsDrawingBinder
                         m_Value = DirectCast(BinFormatter.Deserialize(myStream), Drawing.Icon)
 
                     Case PWUtil5.Resources.enumPWDatatype.cBitmap
                         Dim BinFormatter As System.Runtime.Serialization.Formatters.Binary.BinaryFormatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                         Dim myStream As System.IO.MemoryStream = New System.IO.MemoryStream(Convert.FromBase64String(text))
 
+                        BinFormatter.Binder = New clsDrawingBinder
                         m_Value = DirectCast(BinFormatter.Deserialize(myStream), Drawing.Bitmap)
 
                     Case Else
@@ -517,6 +519,20 @@ Namespace Classes.Data
             End Set
 
         End Property
+
+        ''' <summary>
+        ''' Lets the binary formatter build only the drawing types that icon and bitmap data hold
+        ''' </summary>
+        Private Class clsDrawingBinder
+            Inherits System.Runtime.Serialization.SerializationBinder
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                For Each drawingtype As Type In {GetType(Drawing.Icon), GetType(Drawing.Bitmap), GetType(Drawing.Size)}
+                    If typeName = drawingtype.FullName Then Return drawingtype
+                Next
+                Throw New System.Runtime.Serialization.SerializationException("Deserialize: Unsupported type " & typeName)
+            End Function
+        End Class
 
     End Class
 

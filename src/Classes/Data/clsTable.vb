@@ -105,11 +105,11 @@ Namespace Classes.Data
 		''' <param name="e"></param>
 		Private Sub DataAdapter_OnRowUpdate(ByVal sender As Object, ByVal e As System.Data.Common.RowUpdatedEventArgs)
 
-			' Skipped during FetchDelete because the fields of deleted rows cannot be read.
-			' AcceptChanges keeps the written-back counter value from counting as a pending
-			' change.
-			If m_DeleteFlag = False AndAlso CInt(e.Row(m_CounterCol)) = 0 Then
-				Using cmd As New SQLiteCommand("SELECT @@IDENTITY", CType(e.Command.Connection, SQLiteConnection))
+			' Deleted rows are skipped, also when an update writes them, because their fields
+			' cannot be read. AcceptChanges keeps the written-back counter value from counting as
+			' a pending change.
+			If m_DeleteFlag = False AndAlso e.Row.RowState <> DataRowState.Deleted AndAlso CInt(e.Row(m_CounterCol)) = 0 Then
+				Using cmd As New SQLiteCommand("SELECT last_insert_rowid()", CType(e.Command.Connection, SQLiteConnection))
 					e.Row(m_CounterCol) = cmd.ExecuteScalar()
 					e.Row.AcceptChanges()
 				End Using
@@ -228,8 +228,11 @@ Namespace Classes.Data
 		Public Sub FetchDelete()
 			m_DeleteFlag = True
 			' The flag is set only while Update runs, so the counter handler ignores deletes.
-			m_DataAdapter.Update(m_Tbl.DataSet, m_Name)
-			m_DeleteFlag = False
+			Try
+				m_DataAdapter.Update(m_Tbl.DataSet, m_Name)
+			Finally
+				m_DeleteFlag = False
+			End Try
 		End Sub
 
 		''' <summary>
