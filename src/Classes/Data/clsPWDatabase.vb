@@ -46,7 +46,7 @@ Namespace Classes.Data
 			' A new database may name a file that does not exist yet; only an existing one has to
 			' be present.
 			If newflag = False AndAlso IO.File.Exists(filename) = False Then
-				exception = New PACTwareExceptionUserMessage(GetMessage(702, filename))
+				exception = New PACTwareExceptionUserMessage(GetMessage(MSG_FILE_NOT_EXIST, filename))
 
 			ElseIf clsFile.IsFileLocked(filename) Then
 
@@ -67,7 +67,7 @@ Namespace Classes.Data
 				' the file is still locked at that point.
 				If clsFile.IsFileLocked(filename) Then
 
-					exception = New PACTwareExceptionUserMessage(GetMessage(703, filename))
+					exception = New PACTwareExceptionUserMessage(GetMessage(MSG_FILE_IN_USE_ERROR, filename))
 				End If
 			End If
 
@@ -115,7 +115,7 @@ Namespace Classes.Data
 						m_PWRow("CHANGEDATE") = DateTime.Now
 						m_PWRow("CREATORID") = System.Windows.Forms.Application.ProductName
 						m_PWRow("CREATORVERSION") = System.Windows.Forms.Application.ProductVersion
-						m_PWRow("DATABASEVERSION") = 51L
+						m_PWRow("DATABASEVERSION") = CPROJECTVERSION
 						m_PWTable.InsertRow(m_PWRow)
 
 						m_SortPosSupported = True
@@ -123,7 +123,7 @@ Namespace Classes.Data
 						m_PWRow = m_PWTable.FindFirstRow("CREATORID")
 						' A file with any other DATABASEVERSION loads without SORTPOS order. Its
 						' nodes are instead put parent-first in LoadNodes.
-						m_SortPosSupported = CLng(m_PWRow("DATABASEVERSION")) = 51L
+						m_SortPosSupported = CLng(m_PWRow("DATABASEVERSION")) = CPROJECTVERSION
 					End If
 
 					' Create DataNode Table
@@ -150,7 +150,7 @@ Namespace Classes.Data
 					m_DataRows.Add(CStr(row("NODEID")) & "_" & CStr(row("PARENTNODEID")), row)
 
 				Catch ex As SQLiteException
-					exception = New PACTwareExceptionUserMessage(GetMessage(701, ex.Message))
+					exception = New PACTwareExceptionUserMessage(GetMessage(MSG_FILE_OPEN_ERROR, ex.Message))
 				Catch ex As Exception
 					exception = ex
 				End Try
