@@ -30,33 +30,33 @@ Namespace Classes.Data
 		''' <summary>
 		''' Init
 		''' </summary>
-		''' <param name="oledb">Database object</param>
+		''' <param name="connection">Database connection</param>
 		''' <param name="name">tablename</param>
-		Public Sub New(ByVal oledb As SQLiteConnection, ByVal name As String)
-			Me.New(oledb, name, "")
+		Public Sub New(ByVal connection As SQLiteConnection, ByVal name As String)
+			Me.New(connection, name, "")
 		End Sub
 
 		''' <summary>
 		''' Init
 		''' </summary>
-		''' <param name="oledb">Database object</param>
+		''' <param name="connection">Database connection</param>
 		''' <param name="name">tablename</param>
 		''' <param name="sqlstr">SQL query</param>
-		Public Sub New(ByVal oledb As SQLiteConnection, ByVal name As String, ByVal sqlstr As String)
+		Public Sub New(ByVal connection As SQLiteConnection, ByVal name As String, ByVal sqlstr As String)
 
 			m_DataSet = New DataSet
 
 			If sqlstr = "" Then
-				m_Cmd = New SQLiteCommand("SELECT * FROM " & name, oledb)
+				m_Cmd = New SQLiteCommand("SELECT * FROM " & name, connection)
 			Else
-				m_Cmd = New SQLiteCommand(sqlstr, oledb)
+				m_Cmd = New SQLiteCommand(sqlstr, connection)
 			End If
 			m_DataAdapter = New SQLiteDataAdapter(m_Cmd)
 
 			' Asking for the update command makes the builder generate its commands now from the
 			' select. This requires the select to include a primary key.
 			Dim cmdBldNew As New SQLiteCommandBuilder(m_DataAdapter)
-			Dim cmdNew As SQLiteCommand = cmdBldNew.GetUpdateCommand
+			cmdBldNew.GetUpdateCommand()
 			' The schema is read before filling so that key and AutoIncrement information is
 			' present for the column check below.
 			m_DataAdapter.FillSchema(m_DataSet, SchemaType.Source, name)
