@@ -7,7 +7,7 @@ Imports PWUtil5
 Imports Xunit
 
 ''' <summary>
-''' The jobs of the project database, each run through clsPWDB as the host calls it.
+''' What the project database does, each run through clsPWDB as the host calls it.
 ''' </summary>
 Public Class clsPWDBTests
 	Implements IDisposable
